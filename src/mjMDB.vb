@@ -84,7 +84,7 @@ Public NotInheritable Class mjMDB
         SQL = SQL + " " + sColType
         ' defVal goes into the SQL unchanged, so the caller must quote text defaults. NOT NULL is
         ' added only together with a real default.
-        If (defVal IsNot Nothing) AndAlso (defVal <> "NULL") Then
+        If (defVal IsNot Nothing) AndAlso (defVal.ToString <> "NULL") Then
             SQL = SQL + " NOT NULL"
             SQL = SQL + " DEFAULT " & defVal
         End If

@@ -85,8 +85,10 @@ Public Class mjMDBTests
         Assert.True(ok)
         CloseBoxes(Sub() ok = db.AddColumn("T", "s", enmFieldType.clText, 20, SQL_Update:="DEF_UPDATE"))
         Assert.True(ok)
-        Dim tbl = Rows("SELECT `i`, `s` FROM `T`")
-        Assert.All(tbl.Rows.Cast(Of DataRow), Sub(r) Assert.Equal({5L, ""}, {r("i"), r("s")}))
+        CloseBoxes(Sub() ok = db.AddColumn("T", "d", enmFieldType.clDouble, defVal:=2, SQL_Update:="DEF_UPDATE"))
+        Assert.True(ok)
+        Dim tbl = Rows("SELECT `i`, `s`, `d` FROM `T`")
+        Assert.All(tbl.Rows.Cast(Of DataRow), Sub(r) Assert.Equal({5L, "", 2.0}, {r("i"), r("s"), r("d")}))
 
         Assert.Equal({"", ""}, CloseBoxes(Sub() ok = db.AddColumn("T", "x", CType(99, enmFieldType))))
         Assert.False(ok)
