@@ -198,23 +198,23 @@ Public NotInheritable Class mjMDB
                 sDefault = "(x)"
             End If
             Select Case row("DATA_TYPE")
-                Case 130
+                Case OleDbType.WChar
                     sType = "Text"
-                Case 5
+                Case OleDbType.Double
                     sType = "Double"
-                Case 3
+                Case OleDbType.Integer
                     sType = "Long"
-                Case 2
+                Case OleDbType.SmallInt
                     sType = "Integer"
-                Case 17
+                Case OleDbType.UnsignedTinyInt
                     sType = "Byte"
-                Case 7
+                Case OleDbType.Date
                     sType = "DateTime"
-                Case 4
+                Case OleDbType.Single
                     sType = "Single"
-                Case 6
+                Case OleDbType.Currency
                     sType = "Currency"
-                Case 203
+                Case OleDbType.LongVarWChar
                     sType = "Memo"
                 Case Else
                     ' Unlisted types show their raw DATA_TYPE number as text.
