@@ -240,12 +240,12 @@ Public NotInheritable Class mjMDB
             For i = 0 To tblOut.Rows.Count - 1
                 If (tblOut.Rows(i)("F_NAME") = sIndex) Then
                     If (drwIndex("PRIMARY_KEY") = True) Then
-                        tblOut.Rows(i)("F_Key") = "P"
+                        tblOut.Rows(i)("F_KEY") = "P"
                     Else
                         If (drwIndex("UNIQUE") = True) Then
-                            tblOut.Rows(i)("F_Key") = "U"
+                            tblOut.Rows(i)("F_KEY") = "U"
                         Else
-                            tblOut.Rows(i)("F_Key") = "I"
+                            tblOut.Rows(i)("F_KEY") = "I"
                         End If
                     End If
                     Exit For
