@@ -117,7 +117,7 @@ Public NotInheritable Class mjMDB
         tblOut.Columns.Add("TABLE_NAME", GetType(String))
         tblOut.Columns.Add("TABLE_DESC", GetType(String))
 
-        Array.Clear(sVals, 0, 4)
+        Array.Clear(sVals, 0, sVals.Length)
         '스키마 구조체에서 sVals값을 이용한다.
         sVals(3) = "TABLE"
         ' OLE DB Tables restrictions are catalog, schema, name and type. Setting only the type to
