@@ -257,15 +257,15 @@ Public NotInheritable Class mjMDB
 
 
     Public Overrides Function GetSchema_Indexes(sTableName As String) As DataTable
-        Dim cols(4) As String
-        cols(0) = Nothing
-        cols(1) = Nothing
-        cols(2) = Nothing
-        cols(3) = Nothing
+        Dim svals(4) As String
+        svals(0) = Nothing
+        svals(1) = Nothing
+        svals(2) = Nothing
+        svals(3) = Nothing
         ' For Indexes the fifth restriction is the table name. The first four stay unset so that
         ' every index on the table is returned.
-        cols(4) = sTableName
-        Return m_Conn.GetSchema(OleDbMetaDataCollectionNames.Indexes, cols)
+        svals(4) = sTableName
+        Return m_Conn.GetSchema(OleDbMetaDataCollectionNames.Indexes, svals)
     End Function
 
     Public Overrides Function CnvSQLData(sData As String) As String
